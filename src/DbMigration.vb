@@ -93,13 +93,13 @@ Public Module DbMigration
                                   logCallback?.Invoke("[連線成功] 成功連接至 Access 歌庫。")
                                   progressCallback?.Invoke(10, "正在初始化 SQLite 目標檔案...")
 
-                                  ' 確保目標目錄存在
-                                  Dim sqliteDir As String = Path.GetDirectoryName(sqlitePath)
-                                  If Not String.IsNullOrEmpty(sqliteDir) AndAlso Not Directory.Exists(sqliteDir) Then
-                                      Directory.CreateDirectory(sqliteDir)
-                                  End If
-
                                   Try
+                                      ' 確保目標目錄存在
+                                      Dim sqliteDir As String = Path.GetDirectoryName(sqlitePath)
+                                      If Not String.IsNullOrEmpty(sqliteDir) AndAlso Not Directory.Exists(sqliteDir) Then
+                                          Directory.CreateDirectory(sqliteDir)
+                                      End If
+
                                       ' Opening creates the file if it does not exist. The
                                       ' directory check above is needed because the folder
                                       ' itself is not created.

@@ -39,7 +39,7 @@ Public Class MigrateMdbToSqliteTests
     End Function
 
     <Fact>
-    Public Async Function SourceThatCannotBeOpenedFails() As Task
+    Public Async Function SourceOrTargetThatCannotBeOpenedFails() As Task
         Dim calls As Integer = 0
         Dim missing As MigrationResult = Await MigrateMdbToSqliteAsync(Path.Combine(TempDir, "none.mdb"), Path.Combine(TempDir, "a.db"), Sub(percent, text) calls += 1, Sub(line) calls += 1)
         Assert.False(missing.Success)
@@ -52,6 +52,11 @@ Public Class MigrateMdbToSqliteTests
         Dim result As MigrationResult = Await MigrateMdbToSqliteAsync(notAccess, Path.Combine(TempDir, "b.db"), Nothing, Nothing)
         Assert.False(result.Success)
         Assert.StartsWith("無法連線至 Access 資料庫：", result.Message)
+
+        ' A target folder that cannot be created is reported, not thrown.
+        Dim underFile As MigrationResult = Await MigrateMdbToSqliteAsync(Fixture("ktv.mdb"), Path.Combine(notAccess, "sub", "c.db"), Nothing, Nothing)
+        Assert.False(underFile.Success)
+        Assert.StartsWith("轉移過程發生錯誤：", underFile.Message)
     End Function
 
     <Fact>
