@@ -271,7 +271,7 @@ Public Module DbMigration
                                                                   ' row gives 95. Math.Max keeps a zero count from
                                                                   ' dividing by zero. CInt rounds halves to even, so
                                                                   ' an exact .5 can land one lower than expected.
-                                                                  Dim percent As Integer = 30 + CInt((CDbl(songCount) / Math.Max(1, totalSongs)) * 65)
+                                                                  Dim percent As Integer = 30 + CInt((songCount / Math.Max(1, totalSongs)) * 65)
                                                                   progressCallback?.Invoke(percent, $"已轉移 {songCount} / {totalSongs} 首歌曲...")
                                                               End If
                                                           End While
